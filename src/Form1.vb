@@ -108,6 +108,7 @@ Public Class Form1
 #End Region
 
     Private savePath As String
+    Public imgUrl As String
 
 #Region "Form Load"
     Private Sub Form1_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
@@ -170,7 +171,7 @@ Public Class Form1
             savefolder = System.IO.Path.GetTempPath
         End If
 
-        If Not savefolder.EndsWith("\") Then savefolder = savefolder & "\"
+        If Not savefolder.EndsWith(Path.DirectorySeparatorChar) Then savefolder = savefolder & Path.DirectorySeparatorChar
         savefolder = savefolder & "Screen Grab"
 
         For k = 0 To 1000000

@@ -203,7 +203,7 @@ Public Class Form1
 
             Dim res() As String
             If reply.StartsWith("ERROR") Then
-                res = reply.Split("-")
+                res = reply.Split({"-"c}, 2)
                 MsgBox(res(1))
                 picDesktop.Image = Nothing
                 Threading.Thread.Sleep(500)
@@ -211,7 +211,7 @@ Public Class Form1
                 Me.Focus()
                 Exit Sub
             ElseIf reply.StartsWith("OK-") Then
-                res = reply.Split("-")
+                res = reply.Split({"-"c}, 2)
                 imgUrl = res(1)
                 If Not IsWebUrl(imgUrl) Then
                     MsgBox("Sorry an error has occurred, please try again. [ERROR OK0x01]")

@@ -41,9 +41,9 @@ Module SnapShare
             Dim headerEnd As Integer = part.IndexOf(vbCrLf & vbCrLf)
             If headerEnd > 0 AndAlso part.Substring(0, headerEnd).Contains("name=""file""") Then
                 Dim image As Byte() = latin.GetBytes(part.Substring(headerEnd + 4, part.Length - headerEnd - 6))
-                If image.Length > limit Then Return "ERROR-The image is over the limit of " & limit & " bytes"
+                If image.Length > limit Then Return "ERROR-The image is over the " & limit & "-byte limit"
                 If image.Length < 3 OrElse image(0) <> &HFF OrElse image(1) <> &HD8 OrElse image(2) <> &HFF Then Return "ERROR-The file is not a JPEG image"
-                Dim stored As String = Guid.NewGuid().ToString("N") & ".jpg"
+                Dim stored As String = Guid.NewGuid().ToString() & ".jpg"
                 File.WriteAllBytes(Path.Combine(folder, stored), image)
                 Return "OK-" & site & stored
             End If

@@ -177,7 +177,7 @@ Public Class Jobs
         Start(AddressOf Drag, Sub() Press(Keys.Escape))
         server.Kill()
         Start(AddressOf Drag, Sub() Press(Keys.Escape))
-        Assert.Equal({"The image is over the limit of 100 bytes", "An error occurred while uploading your image. Couldn't connect to server, please try again."}, shown)
+        Assert.Equal({"The image is over the 100-byte limit", "An error occurred while uploading your image. Couldn't connect to server, please try again."}, shown)
     End Sub
 
     <Fact>

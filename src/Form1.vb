@@ -69,7 +69,7 @@ Public Class Form1
                     Dim regMatch As Match = Regex.Match(result2, "<lastversion>(.*?)</lastversion>", RegexOptions.IgnoreCase)
                     If regMatch.Success Then
                         Dim s As String = regMatch.Groups(1).Value
-                        If s > Application.ProductVersion Then
+                        If New Version(s) > New Version(Application.ProductVersion) Then
                             Dim s2 As Match = Regex.Match(result2, "<url>(.*?)</url>", RegexOptions.IgnoreCase)
                             Dim updateUrl As String
                             If s2.Success AndAlso IsWebUrl(s2.Groups(1).Value) Then

@@ -126,7 +126,8 @@ Public Class Jobs
         Assert.True(IsDate(GetSetting("ImageToLink", "General", "lastcheck")))
         DeleteSetting("ImageToLink", "General", "checkupdates")
         DeleteSetting("ImageToLink", "General", "lastcheck")
-        IO.File.WriteAllText(IO.Path.Combine(site, "ver.upd"), "<lastversion>" & Application.ProductVersion & "</lastversion>")
+        ' the same version with a zero added to its last number is no newer
+        IO.File.WriteAllText(IO.Path.Combine(site, "ver.upd"), "<lastversion>" & Application.ProductVersion & "0</lastversion>")
         Start(Sub() Press(Keys.Escape))
         Assert.Single(shown)
         Assert.True(IsDate(GetSetting("ImageToLink", "General", "lastcheck")))

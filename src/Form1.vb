@@ -137,6 +137,7 @@ Public Class Form1
             m_X2 = e.X
             m_Y1 = e.Y
             m_Y2 = e.Y
+            If m_grDesktop IsNot Nothing Then m_grDesktop.Dispose()
             m_grDesktop = picDesktop.CreateGraphics
         Else
             Me.Close()
@@ -152,6 +153,8 @@ Public Class Form1
         Dim bm As Bitmap = New Bitmap(desktop_wid, desktop_hgt)
         Dim gr As Graphics = Graphics.FromImage(bm)
         gr.DrawRectangle(Pens.Red, rect)
+        gr.Dispose()
+        If picDesktop.Image IsNot Nothing Then picDesktop.Image.Dispose()
         picDesktop.Image = bm
     End Sub
 

@@ -8,6 +8,7 @@ Public Class Jobs
     Private ReadOnly shown As New List(Of String)
     Private server As Process
     Private rectangle As Color
+    Private moved As Image
     Private timedOut As Boolean
 
     Public Sub New()
@@ -92,6 +93,8 @@ Public Class Jobs
 
     Private Sub Drag()
         Mouse("OnMouseDown", MouseButtons.Left, 10, 10)
+        Mouse("OnMouseMove", MouseButtons.Left, 50, 30)
+        moved = Main.picDesktop.Image
         Mouse("OnMouseMove", MouseButtons.Left, 60, 40)
         rectangle = CType(Main.picDesktop.Image, Bitmap).GetPixel(60, 25)
         Mouse("OnMouseUp", MouseButtons.Left, 60, 40)
@@ -157,6 +160,7 @@ Public Class Jobs
         SaveSetting("ImageToLink", "General", "action", "clipboard")
         Start(AddressOf Drag)
         Assert.Equal(Color.Red.ToArgb(), rectangle.ToArgb())
+        Assert.Throws(Of ArgumentException)(Function() moved.Width)
         Dim link As String = Clipboard.GetText()
         Using uploaded As Image = Image.FromStream(New IO.MemoryStream(New WebClient().DownloadData(link)))
             Assert.Equal(New Size(50, 30), uploaded.Size)

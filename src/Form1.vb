@@ -58,7 +58,7 @@ Public Class Form1
             Dim lastUpdateCheck As DateTime = GetSetting("ImageToLink", "General", "lastcheck")
             Dim diffdays As Integer
             If IsDate(lastUpdateCheck) Then
-                diffdays = DateDiff(DateInterval.Weekday, lastUpdateCheck, DateTime.Now)
+                diffdays = DateDiff(DateInterval.Day, lastUpdateCheck, DateTime.Now)
             Else : diffdays = 2
             End If
             If diffdays >= 2 Then

@@ -118,9 +118,7 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
-        Dim settingsave As String
-        settingsave = GetSetting("ImageToLink", "General", "SavePath")
-        savePath = settingsave
+        savePath = GetSetting("ImageToLink", "General", "SavePath")
         Hide()
         m_bmDesktop = DesktopImage()
         Show()

@@ -63,22 +63,22 @@ Public Class Form1
             End If
             If diffdays >= 2 Then
                 Dim wClient As New WebClient
-                Dim result2 As String
-                result2 = wClient.DownloadString("http://www.snapshare.example/ver.upd")
-                If result2 <> "" Then
-                    Dim regMatch As Match = Regex.Match(result2, "<lastversion>(.*?)</lastversion>", RegexOptions.IgnoreCase)
+                Dim versionInfo As String
+                versionInfo = wClient.DownloadString("http://www.snapshare.example/ver.upd")
+                If versionInfo <> "" Then
+                    Dim regMatch As Match = Regex.Match(versionInfo, "<lastversion>(.*?)</lastversion>", RegexOptions.IgnoreCase)
                     If regMatch.Success Then
-                        Dim s As String = regMatch.Groups(1).Value
-                        If New Version(s) > New Version(Application.ProductVersion) Then
-                            Dim s2 As Match = Regex.Match(result2, "<url>(.*?)</url>", RegexOptions.IgnoreCase)
+                        Dim lastVersion As String = regMatch.Groups(1).Value
+                        If New Version(lastVersion) > New Version(Application.ProductVersion) Then
+                            Dim urlMatch As Match = Regex.Match(versionInfo, "<url>(.*?)</url>", RegexOptions.IgnoreCase)
                             Dim updateUrl As String
-                            If s2.Success AndAlso IsWebUrl(s2.Groups(1).Value) Then
-                                updateUrl = s2.Groups(1).Value
+                            If urlMatch.Success AndAlso IsWebUrl(urlMatch.Groups(1).Value) Then
+                                updateUrl = urlMatch.Groups(1).Value
                             Else
                                 updateUrl = "http://www.snapshare.example"
                             End If
                             Dim update As DialogResult
-                            update = MessageBox.Show("A new version ( " & s & " ) is available. Would you like to update now?", "Update available", MessageBoxButtons.YesNo)
+                            update = MessageBox.Show("A new version ( " & lastVersion & " ) is available. Would you like to update now?", "Update available", MessageBoxButtons.YesNo)
                             If update = DialogResult.Yes Then
                                 System.Diagnostics.Process.Start(updateUrl)
                                 Environment.Exit(0)
@@ -222,16 +222,16 @@ Public Class Form1
                     Me.Focus()
                     Exit Sub
                 End If
-                Dim action2 As String
-                action2 = GetSetting("ImageToLink", "General", "action")
-                If action2 = "open" Then
+                Dim action As String
+                action = GetSetting("ImageToLink", "General", "action")
+                If action = "open" Then
                     System.Diagnostics.Process.Start(imgUrl)
                     Application.Exit()
-                ElseIf action2 = "clipboard" Then
+                ElseIf action = "clipboard" Then
                     Clipboard.Clear()
                     Clipboard.SetText(imgUrl)
                     Application.Exit()
-                ElseIf action2 = "opencopy" Then
+                ElseIf action = "opencopy" Then
                     Clipboard.Clear()
                     Clipboard.SetText(imgUrl)
                     System.Diagnostics.Process.Start(imgUrl)

@@ -11,7 +11,7 @@ Public Class Form1
     Private desktop_hgt As Integer = desktop_bounds.Height
 
 #Region "DLL"
-    Private Const SRCCOPY As Int32 = 13369376
+    Private Const SRCCOPY As Int32 = &HCC0020
     Private Structure RECT
         Public Left As Integer
         Public Top As Integer

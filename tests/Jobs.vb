@@ -7,7 +7,7 @@ Public Class Jobs
     Private ReadOnly site As String = NewFolder()
     Private ReadOnly shown As New List(Of String)
     Private server As Process
-    Private rectangle As Color
+    Private rectangleColor As Color
     Private moved As Image
     Private timedOut As Boolean
 
@@ -96,7 +96,7 @@ Public Class Jobs
         Mouse("OnMouseMove", MouseButtons.Left, 50, 30)
         moved = Main.picDesktop.Image
         Mouse("OnMouseMove", MouseButtons.Left, 60, 40)
-        rectangle = CType(Main.picDesktop.Image, Bitmap).GetPixel(60, 25)
+        rectangleColor = CType(Main.picDesktop.Image, Bitmap).GetPixel(60, 25)
         Mouse("OnMouseUp", MouseButtons.Left, 60, 40)
     End Sub
 
@@ -159,7 +159,7 @@ Public Class Jobs
         SaveSetting("ImageToLink", "General", "SavePath", folder)
         SaveSetting("ImageToLink", "General", "action", "clipboard")
         Start(AddressOf Drag)
-        Assert.Equal(Color.Red.ToArgb(), rectangle.ToArgb())
+        Assert.Equal(Color.Red.ToArgb(), rectangleColor.ToArgb())
         Assert.Throws(Of ArgumentException)(Function() moved.Width)
         Dim link As String = Clipboard.GetText()
         Using uploaded As Image = Image.FromStream(New IO.MemoryStream(New WebClient().DownloadData(link)))
